@@ -476,9 +476,9 @@ namespace evteRen
             get { return string.IsNullOrWhiteSpace(_rutaUltimoLog) ? ObtenerRutaPreferida() : _rutaUltimoLog; }
         }
 
-        public static void Write(string origen, string operacion, Exception exception, string contexto)
+        public static void Write(string origen, string operacion, Exception exception, string detalle = null)
         {
-            Write(origen, operacion, null, exception, contexto, null);
+            Write(origen, operacion, null, exception, detalle, null);
         }
 
         public static void Write(string origen, string operacion, string sql, Exception exception, string contexto, string parametros)
