@@ -42,8 +42,7 @@ namespace sii_api
         internal static IEnumerable<XElement> Filas(string json, string tipoDoc)
         {
             if (string.IsNullOrWhiteSpace(json)) return Enumerable.Empty<XElement>();
-            JObject respuesta = JObject.Parse(json);
-            SiiRcv.Verificar(respuesta);
+            JObject respuesta = SiiRcv.Leer(json);
             JArray dias = respuesta["data"] as JArray ?? new JArray();
             return dias.Select(d => new XElement("fila",
                 new XElement("tipo_doc", tipoDoc),

@@ -47,8 +47,7 @@ namespace sii_api
         /// </summary>
         public static string SaveCsvFromJson(string json, string carpeta)
         {
-            JObject respuesta = JObject.Parse(json);
-            SiiRcv.Verificar(respuesta);
+            JObject respuesta = SiiRcv.Leer(json);
             JArray lineas = respuesta["data"] as JArray;
             if (lineas == null || lineas.Count == 0)
                 throw new Exception("Respuesta sin data");
@@ -75,8 +74,7 @@ namespace sii_api
         /// </summary>
         public static long GetTotDocRes(string respuesta)
         {
-            JObject json = JObject.Parse(respuesta);
-            SiiRcv.Verificar(json);
+            JObject json = SiiRcv.Leer(respuesta);
             JArray tipos = json["data"] as JArray;
             return tipos == null ? 0 : tipos.Sum(t => (long?)t["rsmnTotDoc"] ?? 0);
         }
@@ -106,8 +104,7 @@ namespace sii_api
         /// </summary>
         public static string GetUrlObtenerArchivoBlob(string respuesta)
         {
-            JObject json = JObject.Parse(respuesta);
-            SiiRcv.Verificar(json);
+            JObject json = SiiRcv.Leer(respuesta);
             JToken data = json["data"];
             if (data == null || data.Type != JTokenType.Object) return string.Empty;
             string url = (string)data["urlObtenerArchivoBlob"];
@@ -137,11 +134,16 @@ namespace sii_api
 
     internal static class SiiRcv
     {
-        public static void Verificar(JObject respuesta)
+        /// <summary>
+        /// Parses an answer and throws with the portal's message when it refused the call.
+        /// </summary>
+        public static JObject Leer(string json)
         {
+            JObject respuesta = JObject.Parse(json);
             JToken estado = respuesta["respEstado"];
             if (estado != null && ((int?)estado["codRespuesta"] ?? 0) != 0)
                 throw new Exception((string)estado["msgeRespuesta"] ?? "El SII rechazo la consulta.");
+            return respuesta;
         }
     }
 }
