@@ -23,13 +23,17 @@ namespace evteRen
 
         public DB(string servidor, string baseDatos, string usuario, string clave)
         {
+            // The two known servers are reached at the hosts that the appSettings keys ServidorSql1
+            // and ServidorSql2 name, when set.
             if (servidor == "203.0.113.1")
             {
                 clave = "<clave_servidor_1>";
+                servidor = ConfigurationManager.AppSettings["ServidorSql1"] ?? servidor;
             }
             if (servidor == "203.0.113.2")
             {
                 clave = "<clave_servidor_2>";
+                servidor = ConfigurationManager.AppSettings["ServidorSql2"] ?? servidor;
             }
             string strconexion = "Server=" + servidor
                 + ";Database=" + baseDatos

@@ -1,7 +1,8 @@
 /*
  * Handles login, back and saved-user requests from the page. Login calls the validation callback
- * with the client id, user and key. On success it stores the trimmed user name in the settings and
- * calls the success callback; otherwise it sends a fixed error text to the failure callback.
+ * with the client id, user and key (LoginBridge.cs). On success it stores the trimmed user name in
+ * the settings and calls the success callback; otherwise, or when the check throws, it sends an
+ * error text to the failure callback.
  */
 using System;
 using System.Runtime.InteropServices;
@@ -9,7 +10,7 @@ using System.Runtime.InteropServices;
 namespace evteRen
 {
     [ComVisible(true)]
-    public class LoginBridge
+    public partial class LoginBridge
     {
         private Func<string, string, string, bool> _validar;
         private Action<string, string> _ok;
@@ -37,19 +38,6 @@ namespace evteRen
         {
             // An unset setting returns an empty string instead of null to the page.
             return Properties.Settings.Default.UltimoUsuario ?? string.Empty;
-        }
-
-        public void Login(string idCliente, string usuario, string clave)
-        {
-            if (_validar(idCliente, usuario, clave))
-            {
-                // The name is saved before _ok runs, so it is kept even if the success handler
-                // throws.
-                Properties.Settings.Default.UltimoUsuario = (usuario ?? string.Empty).Trim();
-                Properties.Settings.Default.Save();
-                _ok(idCliente, usuario);
-            }
-            else _fail("Credenciales incorrectas.");
         }
     }
 }

@@ -1,35 +1,37 @@
 using System;
-using System.Runtime.InteropServices;
 
 // Puente COM: expone el login al HTML vía window.external.
 // La validación la provee un delegado.
 
-[ComVisible(true)]
-public class LoginBridge
+namespace evteRen
 {
-    private readonly Func<string, string, string, bool> _validar;
-    private readonly Action _ok;
-    private readonly Action<string> _fail;
-
-    public LoginBridge(Func<string, string, string, bool> validar, Action ok, Action<string> fail)
+    public partial class LoginBridge
     {
-        _validar = validar;
-        _ok = ok;
-        _fail = fail;
-    }
-
-    // Llamado desde el HTML: window.external.Login(idCliente, usuario, clave)
-    public void Login(string idCliente, string usuario, string clave)
-    {
-        try
+        public LoginBridge(Func<string, string, string, bool> validar, Action ok, Action<string> fail)
+            : this(validar, (idCliente, usuario) => ok(), fail, null)
         {
-            bool ok = _validar(idCliente, usuario ?? "", clave ?? "");
-            if (ok) _ok();
-            else _fail("Credenciales incorrectas o cliente no válido.");
         }
-        catch (Exception ex)
+
+        // Llamado desde el HTML: window.external.Login(idCliente, usuario, clave)
+        public void Login(string idCliente, string usuario, string clave)
         {
-            _fail("Error en login: " + ex.Message);
+            try
+            {
+                bool ok = _validar(idCliente, usuario ?? "", clave ?? "");
+                if (ok)
+                {
+                    // The name is saved before _ok runs, so it is kept even if the success handler
+                    // throws.
+                    Properties.Settings.Default.UltimoUsuario = (usuario ?? string.Empty).Trim();
+                    Properties.Settings.Default.Save();
+                    _ok(idCliente, usuario);
+                }
+                else _fail("Credenciales incorrectas o cliente no válido.");
+            }
+            catch (Exception ex)
+            {
+                _fail("Error en login: " + ex.Message);
+            }
         }
     }
 }

@@ -1,5 +1,6 @@
 /*
- * Shows the menu page from menu.html with a MenuBridge as the script object. After the page loads,
+ * Shows the menu page from menu.html with a MenuBridge, carrying the host's action callback, as the
+ * script object. After the page loads,
  * it sends the page the user name, the company names as JSON and a JSON list of years. The load
  * handler detaches itself on its first call, so the data is sent once.
  */
@@ -17,9 +18,11 @@ namespace evteRen
         private WebBrowser _browser;
         private string _usuario;
         private string[] _empresas;
+        private Action<string, string, string> _onAccion;
 
-        public MenuHtml(WebBrowser browser, string usuario, string[] empresas)
+        public MenuHtml(WebBrowser browser, string usuario, string[] empresas, Action<string, string, string> onAccion = null)
         {
+            _onAccion = onAccion;
             _browser = browser;
             _usuario = usuario;
             _empresas = empresas;
@@ -27,7 +30,7 @@ namespace evteRen
 
         public void Mostrar()
         {
-            _browser.ObjectForScripting = new MenuBridge();
+            _browser.ObjectForScripting = new MenuBridge(_onAccion);
             string filePath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "menu.html");
             _browser.Navigate(filePath);
 
