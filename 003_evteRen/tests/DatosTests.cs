@@ -39,6 +39,17 @@ namespace evteRen.Tests
         }
 
         [Fact]
+        public void IvaUsoComun_PeriodoYCargaFueraDeRangoSeRechazanAntesDeConsultar()
+        {
+            var iva = new ComprobanteAjusteIvaUsoComun();
+            var db = new DB("sql.example", "drasario_prueba", "desarrollo", "x");
+
+            Assert.Equal("mes", Assert.Throws<ArgumentOutOfRangeException>(() => iva.LeerFactorGuardado(db, 1, 2026, 13)).ParamName);
+            Assert.Equal("empresa", Assert.Throws<ArgumentOutOfRangeException>(() => iva.CalcularFactorVariable(db, 0, 2026, 7)).ParamName);
+            Assert.Equal("idImportador", Assert.Throws<ArgumentOutOfRangeException>(() => iva.LeerNumeroComprobanteGuardado(db, 1, 0, 2026, 7)).ParamName);
+        }
+
+        [Fact]
         public void ErrorLog_OcultaClavesYSesionesDelSql()
         {
             string sql = ErrorLog.SanitizarSql("UPDATE admempresa SET clave_sii='secreta' WHERE empresa=1; " +
