@@ -192,6 +192,17 @@ namespace evteRen
             return item == null ? _empresa.ToString(CultureInfo.InvariantCulture) : item.Nombre;
         }
 
+        private static string PeriodoTexto(DatosCargaContable datos)
+        {
+            return datos.Periodo.ToString("00", CultureInfo.InvariantCulture) + "/" + datos.Anio;
+        }
+
+        private string RutEmpresa(int empresa)
+        {
+            string rut;
+            return _rutEmpresas.TryGetValue(empresa, out rut) ? rut : string.Empty;
+        }
+
         private void MostrarCargas()
         {
             new CargasHtml(_browser, _empresas, _empresa, _repositorio.ListarCargas(_empresa),
@@ -257,7 +268,7 @@ namespace evteRen
         private void ConfigurarCuentas(int idImportador)
         {
             DatosCargaContable datos = _repositorio.ObtenerDatosCargaContable(_empresa, idImportador);
-            string periodo = datos.Periodo.ToString("00", CultureInfo.InvariantCulture) + "/" + datos.Anio;
+            string periodo = PeriodoTexto(datos);
             List<CuentaPlanItem> centros = _repositorio.ListarCentrosCosto(_empresa);
             Func<string, string, List<CuentaPlanItem>> buscar = (codigo, nombre) => _repositorio.BuscarCuentasPlan(_empresa, codigo, nombre);
             Func<string, CuentaPlanItem> validar = codigo => _repositorio.BuscarCuentaPlanExacta(_empresa, codigo);
@@ -317,9 +328,12 @@ namespace evteRen
         {
             DatosCargaContable datos = _repositorio.ObtenerDatosCargaContable(_empresa, idImportador);
             var iva = new ComprobanteAjusteIvaUsoComun();
-            string factor = ConSql(db => iva.LeerFactorGuardado(db, _empresa, datos.Anio, datos.Periodo));
-            string numero = ConSql(db => iva.LeerNumeroComprobanteGuardado(db, _empresa, idImportador, datos.Anio, datos.Periodo));
-            new IvaUsoComunHtml(_browser, NombreEmpresa(), datos.Periodo.ToString("00", CultureInfo.InvariantCulture) + "/" + datos.Anio, factor, numero,
+            string[] guardado = ConSql(db => new[]
+            {
+                iva.LeerFactorGuardado(db, _empresa, datos.Anio, datos.Periodo),
+                iva.LeerNumeroComprobanteGuardado(db, _empresa, idImportador, datos.Anio, datos.Periodo)
+            });
+            new IvaUsoComunHtml(_browser, NombreEmpresa(), PeriodoTexto(datos), guardado[0], guardado[1],
                 MostrarCargas,
                 () => ConSql(db => iva.CalcularFactorVariable(db, _empresa, datos.Anio, datos.Periodo)),
                 (porcentaje, sinVentas) => ConSql(db =>
@@ -332,7 +346,7 @@ namespace evteRen
         private void VerErrores(int idImportador)
         {
             DatosCargaContable datos = _repositorio.ObtenerDatosCargaContable(_empresa, idImportador);
-            new ErroresImportadorHtml(_browser, NombreEmpresa(), datos.Periodo.ToString("00", CultureInfo.InvariantCulture) + "/" + datos.Anio, datos.Libro,
+            new ErroresImportadorHtml(_browser, NombreEmpresa(), PeriodoTexto(datos), datos.Libro,
                 _repositorio.ListarDetallesConError(_empresa, idImportador),
                 () => JsonConvert.SerializeObject(_repositorio.ListarDetallesConError(_empresa, idImportador)),
                 (idDetalle, neto, total) =>
@@ -355,20 +369,26 @@ namespace evteRen
             {
                 Id = e.Id,
                 Nombre = e.Nombre,
-                Rut = _rutEmpresas.ContainsKey(e.Id) ? _rutEmpresas[e.Id] : string.Empty
+                Rut = RutEmpresa(e.Id)
             }).ToList();
         }
 
         private void MostrarAutomatizacion()
         {
-            new AutomatizacionGestionHtml(_browser, _tareas.ListarTareas(_servidor, _baseDatos), EmpresasAutomatizacion(),
+            List<TareaDescargaItem> tareas = _tareas.ListarTareas(_servidor, _baseDatos);
+            new AutomatizacionGestionHtml(_browser, tareas, EmpresasAutomatizacion(),
                 new AutomatizacionGestionBridge(MostrarCargas, MostrarSeleccionEmpresa, MostrarNuevaCarga, MostrarAutomatizacionNueva,
                     MostrarAutomatizacion,
-                    id => MostrarAutomatizacionEmpresa(_tareas.ListarTareas(_servidor, _baseDatos).First(t => t.IdTarea == id).IdEmpresa),
+                    id => MostrarAutomatizacionEmpresa(tareas.First(t => t.IdTarea == id).IdEmpresa),
                     (id, activa) => { _tareas.CambiarEstado(id, activa); MostrarAutomatizacion(); },
                     id => { _tareas.EliminarTarea(id); MostrarAutomatizacion(); },
-                    (id, nombre, rut) => new AutomatizacionLogHtml(_browser, nombre, rut, _tareas.ListarLog(id),
-                        new AutomatizacionLogBridge(MostrarCargas, MostrarAutomatizacion, MostrarSeleccionEmpresa, MostrarNuevaCarga)).Mostrar())).Mostrar();
+                    MostrarLog)).Mostrar();
+        }
+
+        private void MostrarLog(int idTarea, string nombre, string rut)
+        {
+            new AutomatizacionLogHtml(_browser, nombre, rut, _tareas.ListarLog(idTarea),
+                new AutomatizacionLogBridge(MostrarCargas, MostrarAutomatizacion, MostrarSeleccionEmpresa, MostrarNuevaCarga)).Mostrar();
         }
 
         private void MostrarAutomatizacionNueva()
@@ -389,7 +409,7 @@ namespace evteRen
         /// </summary>
         internal string ValidarClaveSii(int empresa, string clave)
         {
-            string rut = _rutEmpresas.ContainsKey(empresa) ? _rutEmpresas[empresa] : string.Empty;
+            string rut = RutEmpresa(empresa);
             int guion = rut.LastIndexOf('-');
             if (guion <= 0) return JsonConvert.SerializeObject(new { Ok = false, Mensaje = "La empresa no tiene un RUT valido." });
             sii_api.SiiLoginResult login = sii_api.SiiPortalLogin.Login(rut, rut.Substring(0, guion), rut.Substring(guion + 1),
@@ -412,12 +432,7 @@ namespace evteRen
                 },
                 (codigo, nombre) => _repositorio.BuscarCuentasPlan(empresa, codigo, nombre),
                 codigo => _repositorio.BuscarCuentaPlanExacta(empresa, codigo),
-                () =>
-                {
-                    TareaDescargaItem tarea = _tareas.ObtenerTarea(_servidor, _baseDatos, empresa);
-                    new AutomatizacionLogHtml(_browser, NombreEmpresa(), _rutEmpresas.ContainsKey(empresa) ? _rutEmpresas[empresa] : string.Empty,
-                        _tareas.ListarLog(tarea.IdTarea), new AutomatizacionLogBridge(MostrarCargas, MostrarAutomatizacion, MostrarSeleccionEmpresa, MostrarNuevaCarga)).Mostrar();
-                },
+                () => MostrarLog(_tareas.ObtenerTarea(_servidor, _baseDatos, empresa).IdTarea, NombreEmpresa(), RutEmpresa(empresa)),
                 MostrarSeleccionEmpresa, MostrarNuevaCarga).Mostrar();
         }
     }
