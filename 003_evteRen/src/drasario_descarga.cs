@@ -68,9 +68,9 @@ namespace evteRen
         {
             string url = Ajuste("UrlValidador", string.Empty).TrimEnd('/');
             var validador = new drasario.ImportadorSIIWEB();
-            string baseDatos = validador.buscar_base_datos(Uri.EscapeDataString((idCliente ?? string.Empty).Trim()), url);
+            string baseDatos = validador.buscar_base_datos((idCliente ?? string.Empty).Trim(), url);
             if (string.IsNullOrWhiteSpace(baseDatos)) return false;
-            string permiso = validador.valida_usuario(Uri.EscapeDataString(usuario.Trim()), Uri.EscapeDataString(clave), Uri.EscapeDataString(baseDatos), url);
+            string permiso = validador.valida_usuario(usuario.Trim(), clave, baseDatos, url);
             return !string.IsNullOrWhiteSpace(permiso);
         }
 

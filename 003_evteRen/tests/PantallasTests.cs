@@ -13,9 +13,15 @@ namespace evteRen.Tests
     {
         public sealed class Validador : IDisposable
         {
-            private readonly validador.Validador _validador =
-                new validador.Validador(18090, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "usuarios.txt"));
-            public void Dispose() { _validador.Dispose(); }
+            private readonly string _datos = Path.GetTempFileName();
+            private readonly validador.Validador _validador;
+            public Validador()
+            {
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "usuarios.txt"), _datos, true);
+                File.AppendAllText(_datos, "\nUSUARIO;drasario_prueba;socia & co;pan&vino=2+1 #a;S\n");
+                _validador = new validador.Validador(18090, _datos);
+            }
+            public void Dispose() { _validador.Dispose(); File.Delete(_datos); }
         }
 
         private string _error;
@@ -34,6 +40,8 @@ namespace evteRen.Tests
             Assert.Equal("1001/ contador ", _ingreso);
             Assert.Null(_error);
             Assert.Equal("contador", Properties.Settings.Default.UltimoUsuario);
+            Login().Login("1001", "socia & co", "pan&vino=2+1 #a");
+            Assert.Equal("1001/socia & co", _ingreso);
         }
 
         [Fact]

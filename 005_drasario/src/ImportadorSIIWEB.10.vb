@@ -32,7 +32,7 @@ Partial Public Class ImportadorSIIWEB
 
         strimpuesto_credito_constructora = datos(28)
         global_codigo_otro_imp = datos(40)
-        If InStr(1, strimpuesto_credito_constructora, "-") = 0 Then
+        If InStr(1, strimpuesto_credito_constructora, "-") = 0 And Val(strimpuesto_credito_constructora) <> 0 Then
             strimpuesto_credito_constructora = "-" & strimpuesto_credito_constructora
         End If
 
@@ -225,7 +225,7 @@ catcherror:
         End If
 
         If UBound(datos) > 25 Then
-            strimpuesto_credito = Val(datos(18)) + Val(datos(25))
+            strimpuesto_credito = Val(Replace(datos(18), ".", "")) + Val(Replace(datos(25), ".", ""))
             If signo(datos(24)) < 0 Then
                 strimpuesto_credito = "-" & strimpuesto_credito
             End If
@@ -267,7 +267,7 @@ catcherror:
                 End If
             End If
             'NO es boleta o boleta canc
-            If datos(0) <> "B" And datos(0) <> "BE" And datos(0) <> "BX" And datos(0) <> "BXE" Then
+            If datos(1) <> codigo_doc("B") And datos(1) <> codigo_doc("BE") And datos(1) <> codigo_doc("BX") And datos(1) <> codigo_doc("BXE") Then
                 glbdatos(0, 1) = 2
                 glbdatos(1, 1) = gstriva_compra
                 glbdatos(2, 1) = ""
@@ -449,7 +449,7 @@ catcherror:
         txtmensaje = txtmensaje & vbCrLf & txtmensaje_aux
         actualiza_detalle_error(error_resultado & " " & txtmensaje)
 
-        MsgBox(txtmensaje_aux, vbCritical, "Mensaje") 'MESSAGE BOX 
+        MsgBox(Trim(error_resultado & " " & txtmensaje_aux), vbCritical, "Mensaje") 'MESSAGE BOX 
         txtmensaje_aux = ""
 
 
@@ -460,7 +460,7 @@ catcherror:
 
         On Error GoTo catcherror
         Dim LINK As String
-        LINK = url_validador & "/valida_cliente.aspx?cliente=" & cliente
+        LINK = url_validador & "/valida_cliente.aspx?cliente=" & Uri.EscapeDataString(cliente)
 
         Dim xmlDoc As XmlTextReader
         xmlDoc = New XmlTextReader(LINK)
@@ -473,12 +473,12 @@ catcherror:
                 Case XmlNodeType.Element
                     fullXML.Append("<" & xmlDoc.Name)
                     While (xmlDoc.MoveToNextAttribute())
-                        fullXML.Append(" " & xmlDoc.Name & "='" & xmlDoc.Value & "'")
+                        fullXML.Append(" " & xmlDoc.Name & "='" & System.Security.SecurityElement.Escape(xmlDoc.Value) & "'")
                     End While
                     fullXML.Append(">")
 
                 Case XmlNodeType.Text
-                    fullXML.Append(xmlDoc.Value)
+                    fullXML.Append(System.Security.SecurityElement.Escape(xmlDoc.Value))
 
                 Case XmlNodeType.EndElement
                     fullXML.Append("</" & xmlDoc.Name)
@@ -486,6 +486,7 @@ catcherror:
 
             End Select
         End While
+        xmlDoc.Close()
 
 
         Dim doc As New XmlDocument
@@ -501,6 +502,7 @@ catcherror:
         Return resultado
 
 catcherror:
+        If xmlDoc IsNot Nothing Then xmlDoc.Close()
         Return ""
     End Function
 
@@ -523,7 +525,7 @@ catcherror:
 
         On Error GoTo catcherror
         Dim LINK As String
-        LINK = url_validador & "/valida_cliente_usuario.aspx?usuario=" & usuario & "&nombre_base=" & nombre_base & "&clave=" & clave
+        LINK = url_validador & "/valida_cliente_usuario.aspx?usuario=" & Uri.EscapeDataString(usuario) & "&nombre_base=" & Uri.EscapeDataString(nombre_base) & "&clave=" & Uri.EscapeDataString(clave)
 
         Dim xmlDoc As XmlTextReader
         xmlDoc = New XmlTextReader(LINK)
@@ -536,12 +538,12 @@ catcherror:
                 Case XmlNodeType.Element
                     fullXML.Append("<" & xmlDoc.Name)
                     While (xmlDoc.MoveToNextAttribute())
-                        fullXML.Append(" " & xmlDoc.Name & "='" & xmlDoc.Value & "'")
+                        fullXML.Append(" " & xmlDoc.Name & "='" & System.Security.SecurityElement.Escape(xmlDoc.Value) & "'")
                     End While
                     fullXML.Append(">")
 
                 Case XmlNodeType.Text
-                    fullXML.Append(xmlDoc.Value)
+                    fullXML.Append(System.Security.SecurityElement.Escape(xmlDoc.Value))
 
                 Case XmlNodeType.EndElement
                     fullXML.Append("</" & xmlDoc.Name)
@@ -549,6 +551,7 @@ catcherror:
 
             End Select
         End While
+        xmlDoc.Close()
 
 
         Dim doc As New XmlDocument
@@ -564,6 +567,7 @@ catcherror:
         Return resultado
 
 catcherror:
+        If xmlDoc IsNot Nothing Then xmlDoc.Close()
         Return ""
 
     End Function

@@ -239,7 +239,6 @@ Partial Public Class ImportadorSIIWEB
                         detalles_error_import += 1
                     End If
                     bolseta = True
-                    detalles_ok_import += 1
                     RaiseEvent AvanceImportacion(Me, New ImportadorProgresoEventArgs(detalles_ok_import, total_detalles_import, detalles_error_import))
                     Continue For
                 End If
@@ -388,7 +387,7 @@ ErrPro:
 
             If lote_actual > 0 Then
                 If cmblibro = "COMPRAS" Then
-                    If strarreglo_linea(0) = "" And strarreglo_linea(1) <> "" And strarreglo_linea(5) <> "" And strarreglo_linea(25) <> "" Then
+                    If UBound(strarreglo_linea) >= 26 AndAlso (strarreglo_linea(0) = "" And strarreglo_linea(1) <> "" And strarreglo_linea(5) <> "" And strarreglo_linea(25) <> "") Then
                         glbimpuestos(0, glbidimpuesto) = strarreglo_linea(1)
                         glbimpuestos(1, glbidimpuesto) = strarreglo_linea(5)
                         glbimpuestos(2, glbidimpuesto) = strarreglo_linea(24)
@@ -398,7 +397,7 @@ ErrPro:
                     End If
                 End If
                 If cmblibro = "VENTAS" Then
-                    If strarreglo_linea(0) = "" And strarreglo_linea(1) <> "" And strarreglo_linea(5) <> "" And strarreglo_linea(41) <> "" Then
+                    If UBound(strarreglo_linea) >= 42 AndAlso (strarreglo_linea(0) = "" And strarreglo_linea(1) <> "" And strarreglo_linea(5) <> "" And strarreglo_linea(41) <> "") Then
                         glbimpuestos(0, glbidimpuesto) = strarreglo_linea(1)
                         glbimpuestos(1, glbidimpuesto) = strarreglo_linea(5)
                         glbimpuestos(2, glbidimpuesto) = strarreglo_linea(40)

@@ -38,7 +38,7 @@ Partial Public Class ImportadorSIIWEB
         txtneto = "0"
         strimpuesto = linea_dato(8)
         txtiva = linea_dato(10)
-        If Not String.IsNullOrWhiteSpace(cuenta_detalle) Then
+        If String.IsNullOrWhiteSpace(txtiva) AndAlso Not String.IsNullOrWhiteSpace(cuenta_detalle) Then
             txtiva = cuenta_detalle
         End If
         txtcencos = ""
@@ -61,7 +61,7 @@ Partial Public Class ImportadorSIIWEB
             glbdatos(0, 0) = "1"
             glbdatos(1, 0) = txtiva
             glbdatos(2, 0) = txtcencos
-            glbdatos(3, 0) = txtdetalle
+            glbdatos(3, 0) = Replace(txtdetalle, ".", "")
             glbdatos(4, 0) = "0"
             glbdatos(5, 0) = Mid(strtxtaux, 1, 60)
             ' The cost centre is checked and written only for lines with at least 15 fields. With
@@ -71,7 +71,7 @@ Partial Public Class ImportadorSIIWEB
                     glbdatos(6, 0) = linea_dato(12)
                 Else
                     strtxtaux = "Centro costo invalido"
-                    ' Skips posting. The handler shows the line counter and Err.Description.
+                    ' Skips posting. The handler shows the line counter and this reason.
                     GoTo L1
                 End If
             End If
@@ -83,7 +83,7 @@ Partial Public Class ImportadorSIIWEB
             glbdatos(1, 1) = gstrretencion_seg_cat
             glbdatos(2, 1) = ""
             glbdatos(3, 1) = "0"
-            glbdatos(4, 1) = strimpuesto
+            glbdatos(4, 1) = Replace(strimpuesto, ".", "")
             glbdatos(5, 1) = Mid(strtxtaux, 1, 60)
 
 
@@ -111,10 +111,10 @@ Partial Public Class ImportadorSIIWEB
         p_Procesar(strfecha, "005", txtcto1, strtxtaux, linea_dato(3), gstrrut, linea_dato(0), linea_dato(7), strlibro, "B", gstrnombre, 0, 0, strcomprobante, txtaux, txtexento, strimpuesto, 0)
         Console.WriteLine("ok")
         Exit Sub
-' Reached by runtime errors and by the validation jumps. Either way, nothing is posted for the
-' line.
+' Reached by runtime errors and by the validation jumps, which show their reason. Either way,
+' nothing is posted for the line.
 L1:
-        MsgBox("5.1) linea " & linea.ToString & " " & Err.Description, vbCritical, "Mensaje")
+        MsgBox("5.1) linea " & linea.ToString & " " & If(Err.Number = 0, strtxtaux, Err.Description), vbCritical, "Mensaje")
 
     End Sub
 
@@ -310,7 +310,7 @@ L1:
         Console.WriteLine("ok")
         Exit Sub
 L1:
-        MsgBox("5.1) linea " & linea.ToString & " " & Err.Description, vbCritical, "Mensaje")
+        MsgBox("5.1) linea " & linea.ToString & " " & If(Err.Number = 0, strtxtaux, Err.Description), vbCritical, "Mensaje")
 
     End Sub
 

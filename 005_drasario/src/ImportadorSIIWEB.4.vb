@@ -433,9 +433,10 @@ Partial Public Class ImportadorSIIWEB
                 Next
             End If
 
-            ' Field 50 replaces the description passed to p_Procesar unless it is blank or "X".
+            ' Field 50, when the line has it, replaces the description passed to p_Procesar unless it
+            ' is blank or "X".
             ' The rows already built keep the generated description.
-            If Trim(tmpArray(50)).ToUpper() <> "X" And Trim(tmpArray(50)).ToUpper() <> "" Then
+            If UBound(tmpArray) >= 50 AndAlso (Trim(tmpArray(50)).ToUpper() <> "X" And Trim(tmpArray(50)).ToUpper() <> "") Then
                 strdetalle1 = tmpArray(50)
             End If
 

@@ -137,8 +137,7 @@ Partial Public Class ImportadorSIIWEB
                 glbdatos(3, 2) = total
                 glbdatos(5, 2) = Mid(glosa, 1, 60)
                 glbfilas = 2
-                ' Row index 3 is shared. When both an exempt amount and a non-zero other tax
-                ' are present, the other-tax row written next replaces the exempt row.
+                ' The exempt row, when present, takes index 3 and the other-tax row follows it.
                 If (global_libro = "BOLETAS" Or cmblibro = "VENTAS") And global_cuenta_exenta <> "" And exento <> "0" Then
                     glbdatos(0, 3) = 4
                     glbdatos(1, 3) = global_cuenta_exenta
@@ -152,22 +151,22 @@ Partial Public Class ImportadorSIIWEB
                 ' goes to the opposite side with its minus removed, e.g. "-50" becomes 50 in
                 ' column 3.
                 If Val(Replace(otroimpuesto, ".", "")) > 0 Then
-                    glbdatos(0, 3) = 4
-                    glbdatos(1, 3) = gstrotros_impuestos
-                    glbdatos(2, 3) = ""
-                    glbdatos(3, 3) = "0"
-                    glbdatos(4, 3) = otroimpuesto
-                    glbdatos(5, 3) = Mid(glosa, 1, 60)
-                    glbfilas = 3
+                    glbfilas = glbfilas + 1
+                    glbdatos(0, glbfilas) = glbfilas + 1
+                    glbdatos(1, glbfilas) = gstrotros_impuestos
+                    glbdatos(2, glbfilas) = ""
+                    glbdatos(3, glbfilas) = "0"
+                    glbdatos(4, glbfilas) = otroimpuesto
+                    glbdatos(5, glbfilas) = Mid(glosa, 1, 60)
                 End If
                 If Val(Replace(otroimpuesto, ".", "")) < 0 Then
-                    glbdatos(0, 3) = 4
-                    glbdatos(1, 3) = gstrotros_impuestos
-                    glbdatos(2, 3) = ""
-                    glbdatos(3, 3) = Replace(otroimpuesto, "-", "")
-                    glbdatos(4, 3) = "0"
-                    glbdatos(5, 3) = Mid(glosa, 1, 60)
-                    glbfilas = 3
+                    glbfilas = glbfilas + 1
+                    glbdatos(0, glbfilas) = glbfilas + 1
+                    glbdatos(1, glbfilas) = gstrotros_impuestos
+                    glbdatos(2, glbfilas) = ""
+                    glbdatos(3, glbfilas) = Replace(otroimpuesto, "-", "")
+                    glbdatos(4, glbfilas) = "0"
+                    glbdatos(5, glbfilas) = Mid(glosa, 1, 60)
                 End If
                 If Not CDbl(impuesto) = 0 Then
                     ' Each matching tax entry appends a row after the current last one,

@@ -89,9 +89,9 @@ Partial Public Class ImportadorSIIWEB
         End If
 
         If UBound(detalle) > 25 Then
-            ' Example: field 18 "300" and field 25 "200" give "500". This becomes "-500" when
+            ' Example: field 18 "1.300" and field 25 "200" give "1500". This becomes "-1500" when
             ' signo reports field 24 as negative.
-            strnuevo_neto = CStr(Val(detalle(18)) + Val(detalle(25)))
+            strnuevo_neto = CStr(Val(Replace(detalle(18), ".", "")) + Val(Replace(detalle(25), ".", "")))
             If signo(detalle(24)) < 0 Then
                 strnuevo_neto = "-" & strnuevo_neto
             End If

@@ -269,7 +269,7 @@ Partial Public Class ImportadorSIIWEB
                End If
 
                Dim strfecha_pagox As String
-               If strfecha_pagox <> "" Then
+               If strfecha_docx <> "" Then
                    strfecha_pagox = "" & formato_fecha(strfecha_facturax) & ""
                Else
                    strfecha_pagox = "null"

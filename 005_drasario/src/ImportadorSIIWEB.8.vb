@@ -70,7 +70,7 @@ Partial Public Class ImportadorSIIWEB
             If Len(txtnumero) = 0 Or txtnumero = "0" Or IsNumeric(txtnumero) = False Then
                 strnumero = numero(empresa, strdocumento, Mid(formato_fecha(strfecha), 2, 4))
             Else
-                If existe(empresa, strdocumento, Mid(formato_fecha(strfecha_docx), 2, 4), txtnumero) Then
+                If existe(empresa, strdocumento, Mid(formato_fecha(strfecha), 2, 4), txtnumero) Then
                     strnumero = numero(empresa, strdocumento, Mid(formato_fecha(strfecha), 2, 4))
                 Else
                     strnumero = txtnumero

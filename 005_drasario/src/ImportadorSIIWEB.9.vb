@@ -125,17 +125,16 @@ errores:
     End Function
 
     ''' <summary>
-    ''' Returns a quoted SQL date literal. Input longer than 8 characters is cut to 10, month names
-    ''' become numbers, and dd-mm-yyyy or dd/mm/yyyy is reordered to yyyymmdd; other forms just lose
-    ''' their separators. Example "15/03/2018 00:00" becomes '20180315'. Shorter input is only
+    ''' Returns a quoted SQL date literal. Input longer than 8 characters loses its apostrophes and
+    ''' is cut to 10, month names become numbers, and dd-mm-yyyy or dd/mm/yyyy is reordered to
+    ''' yyyymmdd; other forms just lose their separators. Example "15/03/2018 00:00" becomes '20180315'. Shorter input is only
     ''' escaped and quoted.
     ''' </summary>
     Private Function formato_fecha(ByVal fecha As String)
         If Len(fecha) > 8 Then
-            fecha = Trim(fecha)
+            fecha = Trim(fecha).Replace("'", "")
             fecha = Microsoft.VisualBasic.Left(fecha, 10)
             fecha = fun_cfecha(fecha)
-            fecha.Replace("'", "")
             Dim sep As String = Microsoft.VisualBasic.Mid(fecha, 3, 1)
             If sep = "-" Or sep = "/" Then
                 fecha = Microsoft.VisualBasic.Mid(fecha, 7, 4) & Microsoft.VisualBasic.Mid(fecha, 4, 2) & Microsoft.VisualBasic.Mid(fecha, 1, 2)
@@ -165,16 +164,14 @@ errores:
 
 
     ''' <summary>
-    ''' Lowercases the text, expands two-digit years 17-19 when the first hyphen is not at position
-    ''' 5 (05-01-18 becomes 05-01-2018), and replaces English or Spanish month abbreviations with
-    ''' their numbers.
+    ''' Lowercases the text, expands two-digit years 17-99 when the first hyphen is not at position
+    ''' 5 (05-01-18 becomes 05-01-2018, 05-ene-24 becomes 05-01-2024), and replaces English or
+    ''' Spanish month abbreviations with their numbers.
     ''' </summary>
     Public Function fun_cfecha(ByVal strfecha As String) As String
         strfecha = LCase(strfecha)
         If InStr(strfecha, "-") <> 5 Then
-            strfecha = Replace(strfecha, "-17", "-2017")
-            strfecha = Replace(strfecha, "-18", "-2018")
-            strfecha = Replace(strfecha, "-19", "-2019")
+            strfecha = Text.RegularExpressions.Regex.Replace(strfecha, "-(1[7-9]|[2-9][0-9])(?![0-9])", "-20$1")
         End If
         strfecha = Replace(strfecha, "jan", "01")
         strfecha = Replace(strfecha, "ene", "01")

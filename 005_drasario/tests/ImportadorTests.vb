@@ -38,6 +38,14 @@ Public Class ImportadorTests
     End Sub
 
     <Fact>
+    Public Sub FunCfecha_PasaMesANumeroYAnioDeDosCifrasACuatro()
+        Dim importador As New drasario.ImportadorSIIWEB()
+        Assert.Equal("05-01-2018", importador.fun_cfecha("05-ENE-18"))
+        Assert.Equal("05-12-2024", importador.fun_cfecha("05-dic-24"))
+        Assert.Equal("05-03-2024", importador.fun_cfecha("05-03-2024"))
+    End Sub
+
+    <Fact>
     Public Sub Importar_SinServidorDevuelveElMensajeDeError()
         Dim importador As New drasario.ImportadorSIIWEB()
         Dim resp As String = importador.cmdImportar_Click("1", "", "2", "COMPRAS", "1",
