@@ -173,7 +173,7 @@ namespace tarea_descarga_sii
 
             foreach (TareaProgramada tarea in tareas)
             {
-                if (!string.Equals(tarea.HoraEjecucion, ahora.ToString("HH:mm"), StringComparison.Ordinal))
+                if (!string.Equals(tarea.HoraEjecucion, ahora.ToString("HH:mm", CultureInfo.InvariantCulture), StringComparison.Ordinal))
                     continue;
 
                 // Cheap in-memory test before the database lookup below.
@@ -639,7 +639,7 @@ namespace tarea_descarga_sii
         /// First tries the detail export. On success it returns that file, and a recognized no-data
         /// error returns null. Any other error falls through to the summary route. There, a
         /// document total of zero or less also returns null. Otherwise it asks the
-        /// asynchronous-control service for a file URL. If none is given, it calls once with the
+        /// asynchronous-control service for a file URL. If none is given yet, it calls once with the
         /// flag true, then polls up to ten times one second apart until the URL is non-empty and
         /// not "EN_PROCESO". If no URL arrives, the TimeoutException counts as a failed attempt in
         /// ProcesarLibro.
@@ -665,7 +665,7 @@ namespace tarea_descarga_sii
             respuesta = sii_api.SiiGetCtrlAsync.GetCtrlAsync(login.CookieList, contexto.Rut, contexto.Dv, periodo, "VENTA", string.Empty,
                 totalDocumentos.ToString(CultureInfo.InvariantCulture), false, token);
             string url = sii_api.SiiCtrlAsyncHelper.GetUrlObtenerArchivoBlob(respuesta);
-            if (string.IsNullOrEmpty(url))
+            if (string.IsNullOrEmpty(url) || url == "EN_PROCESO")
             {
                 respuesta = sii_api.SiiGetCtrlAsync.GetCtrlAsync(login.CookieList, contexto.Rut, contexto.Dv, periodo, "VENTA", string.Empty,
                     totalDocumentos.ToString(CultureInfo.InvariantCulture), true, token);

@@ -75,6 +75,9 @@ namespace tarea_descarga_sii.Tests
 
                 string compras = File.ReadAllText((string)descargar.Invoke(null, new object[] { login, token, contexto, "COMPRAS", 202607, carpeta }));
                 string ventas = File.ReadAllText((string)descargar.Invoke(null, new object[] { login, token, contexto, "VENTAS", 202607, carpeta }));
+                // A file that the portal is still preparing is waited for.
+                sii_api.SiiGetCtrlAsync.GetCtrlAsync(login.CookieList, "76086428", "5", "202607", "VENTA", "", "4", true, token);
+                Assert.Contains("MARIA SOTO", File.ReadAllText((string)descargar.Invoke(null, new object[] { login, token, contexto, "VENTAS", 202607, carpeta })));
                 string honorarios = File.ReadAllText((string)descargar.Invoke(null, new object[] { login, token, contexto, "RETENCION", 202607, carpeta }));
 
                 Assert.Contains("FERRETERIA EL CLAVO LTDA", compras);

@@ -66,6 +66,7 @@ namespace sii_api.Tests
 
             Assert.Equal("", SiiCtrlAsyncHelper.GetUrlObtenerArchivoBlob(SiiGetCtrlAsync.GetCtrlAsync(cookies, "76086428", "5", "202607", "VENTA", "", "4", false, _portal.Token)));
             Assert.Equal("EN_PROCESO", SiiCtrlAsyncHelper.GetUrlObtenerArchivoBlob(SiiGetCtrlAsync.GetCtrlAsync(cookies, "76086428", "5", "202607", "VENTA", "", "4", true, _portal.Token)));
+            Assert.Equal("EN_PROCESO", SiiCtrlAsyncHelper.GetUrlObtenerArchivoBlob(SiiGetCtrlAsync.GetCtrlAsync(cookies, "76086428", "5", "202607", "VENTA", "", "4", false, _portal.Token)));
             string url = SiiCtrlAsyncHelper.GetUrlObtenerArchivoBlob(SiiGetCtrlAsync.GetCtrlAsync(cookies, "76086428", "5", "202607", "VENTA", "", "4", false, _portal.Token));
 
             string[] lineas = File.ReadAllLines(SiiArchivoDownloader.DescargarArchivo(url, Path.Combine(_carpeta, "ventas.csv"), cookies));

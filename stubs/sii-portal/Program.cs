@@ -169,8 +169,11 @@ namespace sii_portal
                         if ((bool)data["solicitar"]) _pedidos[clave] = 0;
                         if (!_pedidos.TryGetValue(clave, out consultas))
                             respuesta = new { estado = "SIN_SOLICITUD" };
-                        else if ((bool)data["solicitar"])
+                        else if ((bool)data["solicitar"] || consultas == 0)
+                        {
+                            _pedidos[clave] = consultas + ((bool)data["solicitar"] ? 0 : 1);
                             respuesta = new { estado = "EN_PROCESO" };
+                        }
                         else
                         {
                             string id = Guid.NewGuid().ToString("N");
