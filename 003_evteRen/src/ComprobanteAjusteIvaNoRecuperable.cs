@@ -136,9 +136,10 @@ namespace evteRen
                 GuardarCabecera(dbSql, empresa, idImportador, fechaAplicar, documentoAplicar, numero, datos.FechaVencimiento, actualizar);
                 GuardarDetalles(dbSql, empresa, fechaAplicar, documentoAplicar, numero, lineasAsiento);
                 // New lines are added with sign +1, creating balance rows where missing, in the
-                // year and month of the batch's voucher date. Auxiliary balances are not touched,
-                // because ConvertirLineasSaldo leaves Auxiliar empty.
-                AgregarActualizacionesSaldos(dbSql, empresa, datos.FechaComprobante, ConvertirLineasSaldo(lineasAsiento), 1, true);
+                // year and month of the voucher's date (the existing one's, else the batch's).
+                // Auxiliary balances are not touched, because ConvertirLineasSaldo leaves Auxiliar
+                // empty.
+                AgregarActualizacionesSaldos(dbSql, empresa, actualizar ? existente.Fecha : datos.FechaComprobante, ConvertirLineasSaldo(lineasAsiento), 1, true);
                 dbSql.Commit();
                 return new ResultadoAjuste
                 {

@@ -637,7 +637,8 @@ namespace evteRen
 				return 0;
 			}
 
-			return CorregirDiferenciasDeTotal(db, idImportador, 15);
+			// Column 14 is 1-based, i.e. index 13 of the raw line.
+			return CorregirDiferenciasDeTotal(db, idImportador, 14);
 		}
 
 		/// <summary>
@@ -868,20 +869,19 @@ namespace evteRen
 		}
 
 		/// <summary>
-		/// Tries invariant rules first and es-CL only on failure. "1.234,5" fails the invariant
-		/// parse and reads as 1234.5 under es-CL, while "1.500" parses invariantly as 1.5 and never
-		/// reaches es-CL.
+		/// Tries es-CL rules first and invariant ones only on failure. "1.234,5" reads as 1234.5
+		/// and "1.500" as 1500.
 		/// </summary>
 		private static bool TryParseDecimal(string valor, out decimal resultado)
 		{
 			var texto = (valor ?? string.Empty).Trim();
-			if (decimal.TryParse(texto, NumberStyles.Number, CultureInfo.InvariantCulture, out resultado))
+			var cultureCl = CultureInfo.GetCultureInfo("es-CL");
+			if (decimal.TryParse(texto, NumberStyles.Number, cultureCl, out resultado))
 			{
 				return true;
 			}
 
-			var cultureCl = CultureInfo.GetCultureInfo("es-CL");
-			return decimal.TryParse(texto, NumberStyles.Number, cultureCl, out resultado);
+			return decimal.TryParse(texto, NumberStyles.Number, CultureInfo.InvariantCulture, out resultado);
 		}
 
 		/// <summary>

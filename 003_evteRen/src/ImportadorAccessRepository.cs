@@ -185,8 +185,7 @@ namespace evteRen
                     // The raw line was split into five 255-character columns on insert;
                     // concatenating them in order restores it.
                     string lineaCompleta = ToText(fila["linea"]) + ToText(fila["linea2"]) + ToText(fila["linea3"]) + ToText(fila["linea4"]) + ToText(fila["linea5"]);
-                    // When the line starts with ';', the empty first field is dropped, so the
-                    // indices above count from the second field.
+                    // A leading ';' keeps its empty first field, as the importer splits the line.
                     string[] columnas = SepararLineaParaCorreccion(lineaCompleta);
                     resultado.Add(new DetalleErrorImportadorItem
                     {
@@ -275,16 +274,13 @@ namespace evteRen
 
         /// <summary>
         /// Splits on every ';' with no quote handling, unlike SepararCsv. For example ';A;B' gives
-        /// [A, B] while 'A;;B' gives [A, '', B]; a null line gives a single empty field.
+        /// ['', A, B] and 'A;;B' gives [A, '', B]; a null line gives a single empty field.
         /// </summary>
         private static string[] SepararLineaParaCorreccion(string linea)
         {
             string texto = linea ?? string.Empty;
-            bool conservarColumnaVacia = texto.StartsWith(";", StringComparison.Ordinal);
             string[] columnas = texto.Split(new[] { ';' }, StringSplitOptions.None);
-            return conservarColumnaVacia && columnas.Length > 0 && columnas[0].Length == 0
-                ? columnas.Skip(1).ToArray()
-                : columnas;
+            return columnas;
         }
 
         /// <summary>

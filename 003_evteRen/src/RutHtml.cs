@@ -42,10 +42,8 @@ namespace evteRen
         {
             try
             {
-                // Backslashes are escaped before quotes, so the backslash added for a quote is not
-                // doubled again. For example, "it's" becomes "it\'s".
-                string safe = (msg ?? "").Replace("\\", "\\\\").Replace("'", "\\'");
-                _browser.Document.InvokeScript("showError", new object[] { safe });
+                // InvokeScript hands the text over as a value, so it needs no escaping.
+                _browser.Document.InvokeScript("showError", new object[] { msg ?? "" });
             }
             catch
             {
