@@ -97,7 +97,7 @@ namespace sii_api
                 {
                     // Reached only when estado is exactly "N" after trimming, so rows with any
                     // other state or with no estado are left out. Elements are written with square
-                    // brackets, which become angle brackets at the end.
+                    // brackets, which become angle brackets at the end; values go through Safe.
                     output.Append("[fila]");
                     output.Append("[numero]" + Safe(numero) + "[/numero]");
                     output.Append("[rut]" + Safe(rutyd) + "[/rut]");
@@ -127,16 +127,17 @@ namespace sii_api
                 connx.Dispose();
             }
 
-            // Every square bracket in the built string becomes an angle bracket, including any
-            // inside field values, so a name such as "X [Y]" ends up as "X <Y>".
+            // Every square bracket in the built string becomes an angle bracket; those inside field
+            // values were written by Safe as character references, so a name such as "X [Y]" stays
+            // "X [Y]".
             return output.ToString().Replace("[", "<").Replace("]", ">");
                 
         }
 
         /// <summary>
         /// Returns "" for blank input or when the parsed report has no rows in FilasVigentes. Each
-        /// row in that list is written, with no estado check here. Unlike Convertir, values go
-        /// through EscapeXml, and fecha_anulacion and soc are always empty.
+        /// row in that list is written, with no estado check here. As in Convertir, values go
+        /// through Safe, and fecha_anulacion and soc are always empty.
         /// </summary>
         public static string ConvertirTercero(string html, string empresa, string strconexion_cliente_pivote)
         {
@@ -255,7 +256,7 @@ namespace sii_api
         private static void AppendXmlValue(StringBuilder output, string element, string value)
         {
             output.Append("<").Append(element).Append(">");
-            output.Append(EscapeXml(Safe(value)));
+            output.Append(Safe(value));
             output.Append("</").Append(element).Append(">");
         }
 
@@ -363,14 +364,15 @@ namespace sii_api
         }
 
         /// <summary>
-        /// Turns CR and LF into spaces and then trims; null becomes "".
+        /// Turns CR and LF into spaces, trims and escapes the text for XML, with square brackets as
+        /// character references that the final bracket swap leaves alone; null becomes "".
         /// </summary>
         private static string Safe(string s)
         {
             if (s == null) return "";
-            return s.Replace("\r", " ")
+            return EscapeXml(s.Replace("\r", " ")
                    .Replace("\n", " ")
-                   .Trim();
+                   .Trim()).Replace("[", "&#91;").Replace("]", "&#93;");
         }
         /// <summary>
         /// Returns "centro;centro_costo;req_auxiliar;auxiliar" from the most recent voucher by

@@ -11,7 +11,7 @@ namespace sii_api.Tests
             "CantidadFilas = 2;" +
             "arr_informe_mensual['nroboleta_1'] = \"10\"; arr_informe_mensual['estado_1'] = \"N\";" +
             "arr_informe_mensual['rutemisor_1'] = \"11111111\"; arr_informe_mensual['dvemisor_1'] = \"1\";" +
-            "arr_informe_mensual['nombre_emisor_1'] = \"Ana; Perez\"; arr_informe_mensual['totalhonorarios_1'] = formatMiles(\"1000\");" +
+            "arr_informe_mensual['nombre_emisor_1'] = \"Ana; Perez & Cia [SpA]\"; arr_informe_mensual['totalhonorarios_1'] = formatMiles(\"1000\");" +
             "arr_informe_mensual['nroboleta_2'] = \"11\"; arr_informe_mensual['estado_2'] = \"A\";</script>";
 
         private const string Terceros =
@@ -32,7 +32,7 @@ namespace sii_api.Tests
                 "periodo;rut;dv;cant_boletas",
                 "202603;76123456;K;3",
                 "nroboleta;rutemisor;dvemisor;nombre_emisor;fecha_boleta;totalhonorarios;retencion_receptor;honorariosliquidos;estado;codigobarras",
-                "10;11111111;1;Ana, Perez;;1000;;;N;",
+                "10;11111111;1;Ana, Perez & Cia [SpA];;1000;;;N;",
                 "5;12345678;9;Juan & Cia;01/03/2026;2.000;275;1.725;VIGENTE;"
             }, File.ReadAllLines(ruta));
         }
@@ -47,6 +47,7 @@ namespace sii_api.Tests
             Assert.DoesNotContain("<numero>11</numero>", xml);
             Assert.DoesNotContain("<numero>6</numero>", xml);
             Assert.EndsWith("</fila></tabla>", xml);
+            Assert.Equal("Ana; Perez & Cia [SpA]", System.Xml.Linq.XDocument.Parse(xml).Root.Element("fila").Element("razon_social").Value);
         }
 
         [Fact]
