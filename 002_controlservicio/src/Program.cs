@@ -262,6 +262,11 @@ namespace control_servicio
                     return controlador.Status == ServiceControllerStatus.Running ? 0 : 3;
                 }
             }
+            catch (System.ServiceProcess.TimeoutException)
+            {
+                // A wait above that ran out of time is the timeout code.
+                return 3;
+            }
             catch (Exception exception)
             {
                 Console.Error.WriteLine(exception.Message);
