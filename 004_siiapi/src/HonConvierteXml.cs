@@ -14,13 +14,12 @@ using System.Data.OleDb;
 using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
-using System.Xml;
-/// <summary>
-/// Encargada de convertir el resultado de la consulta de honorarios en xml
-/// </summary>
- 
+
 namespace sii_api
 {
+    /// <summary>
+    /// Encargada de convertir el resultado de la consulta de honorarios en xml
+    /// </summary>
     public static class HonConvierteXml
     {
         /// <summary>
@@ -32,12 +31,12 @@ namespace sii_api
             if (string.IsNullOrWhiteSpace(html))
                 return "";
 
-            // 1) Cuántas filas hay
+            // Cuántas filas hay
             int n = DetectCantidadFilas(html);
             if (n <= 0)
                 return "";
 
-            // 2) Parsear arreglos a Dictionary por idx
+            // Parsear arreglos a Dictionary por idx
             var rows = ParseArrInforme(html, n);
             
             // One connection serves every lookup in the loop. With no connection string the
@@ -46,7 +45,7 @@ namespace sii_api
             if (con != null)
                 con.Open();
 
-            // 3) Construir XML con TU formato
+            // Construir el XML
             var output = new StringBuilder();
             output.Append("[tabla]");
 
@@ -120,11 +119,10 @@ namespace sii_api
 
             output.Append("[/tabla]");
 
-            var connx = con;
-            if (connx != null)
+            if (con != null)
             {
-                connx.Close();
-                connx.Dispose();
+                con.Close();
+                con.Dispose();
             }
 
             // Every square bracket in the built string becomes an angle bracket; those inside field
@@ -392,7 +390,6 @@ namespace sii_api
             {
                 if (rut != "")                
                 {
-                    var doc_ult = new XmlDocument();
                     StringBuilder sql = new StringBuilder();
 
                     // buscar la ultima cuenta usada en retenciones para un rut
@@ -429,7 +426,6 @@ namespace sii_api
                         CENTROCOSTO = dr["centro_costo"].ToString(); 
                         REQAUXILIAR = dr["req_auxiliar"].ToString();
                         AUXILIAR = dr["auxiliar"].ToString();
-                        result = CENTRO;
                         break;
                     }
                     dr.Close();

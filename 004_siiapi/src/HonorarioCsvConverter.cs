@@ -88,7 +88,7 @@ namespace sii_api
                 // Estado is compared case-sensitively here, after Safe trims it.
                 string estado = Safe(Get(row, "estado"));
 
-                // Si quieres dejar pasar anuladas, elimina este if.
+                // Solo vigentes
                 if (estado!="N") continue;
 
                 string linea =
