@@ -110,7 +110,7 @@ namespace tarea_descarga_sii
 
             // The minimum is 16 salt + 16 IV + 32 tag + one 16-byte AES block = 80 bytes; a
             // five-character value encrypts to one block and so to exactly 80 bytes.
-            int longitudMinimaCifrada = checked(LargoVector + LargoSal + LargoFirma + 16);
+            int longitudMinimaCifrada = LargoVector + LargoSal + LargoFirma + 16;
             if (bytes.Length < longitudMinimaCifrada)
             {
                 throw new InvalidOperationException("Un valor cifrado del archivo de configuración está incompleto.");
@@ -123,7 +123,7 @@ namespace tarea_descarga_sii
 
             // The remaining ciphertext must be a whole number of 16-byte blocks, which is what CBC
             // with PKCS7 padding produces.
-            int largoCifrado = checked(bytes.Length - LargoSal - LargoVector - LargoFirma);
+            int largoCifrado = bytes.Length - LargoSal - LargoVector - LargoFirma;
             if (largoCifrado <= 0 || largoCifrado % 16 != 0)
             {
                 throw new InvalidOperationException("Un valor cifrado del archivo de configuración está dañado.");
@@ -131,7 +131,7 @@ namespace tarea_descarga_sii
 
             // The signed span is everything before the tag: 32 + n bytes, that is, the 16-byte
             // salt plus the 16-byte IV plus the n-byte ciphertext, the same span Cifrar signs.
-            byte[] datosFirmados = new byte[checked(LargoFirma + largoCifrado)];
+            byte[] datosFirmados = new byte[LargoSal + LargoVector + largoCifrado];
             Buffer.BlockCopy(bytes, 0, datosFirmados, 0, datosFirmados.Length);
 
             byte[] firmaRecibida = new byte[LargoFirma];
@@ -152,7 +152,7 @@ namespace tarea_descarga_sii
 
             // The ciphertext starts at offset 32, right after the salt and IV.
             byte[] cifrado = new byte[largoCifrado];
-            Buffer.BlockCopy(bytes, LargoFirma, cifrado, 0, cifrado.Length);
+            Buffer.BlockCopy(bytes, LargoSal + LargoVector, cifrado, 0, cifrado.Length);
 
             using (AesManaged aes = new AesManaged())
             {
@@ -217,7 +217,7 @@ namespace tarea_descarga_sii
                 }
             }
 
-            byte[] datosFirmados = new byte[checked(sal.Length + vector.Length + cifrado.Length)];
+            byte[] datosFirmados = new byte[sal.Length + vector.Length + cifrado.Length];
             Buffer.BlockCopy(sal, 0, datosFirmados, 0, sal.Length);
             Buffer.BlockCopy(vector, 0, datosFirmados, sal.Length, vector.Length);
             Buffer.BlockCopy(cifrado, 0, datosFirmados, sal.Length + vector.Length, cifrado.Length);
@@ -230,7 +230,7 @@ namespace tarea_descarga_sii
 
             // The output layout is salt(16) | IV(16) | ciphertext | tag(32), base64-encoded after
             // "ENC1:"; the 80-byte minimum case becomes 108 base64 characters.
-            byte[] resultado = new byte[checked(datosFirmados.Length + firma.Length)];
+            byte[] resultado = new byte[datosFirmados.Length + firma.Length];
             Buffer.BlockCopy(datosFirmados, 0, resultado, 0, datosFirmados.Length);
             Buffer.BlockCopy(firma, 0, resultado, datosFirmados.Length, firma.Length);
             return PrefijoCifrado + Convert.ToBase64String(resultado);
@@ -273,7 +273,7 @@ namespace tarea_descarga_sii
             }
 
             int diferencia = 0;
-            for (int i = 0; i < primera.Length; i = checked(i + 1))
+            for (int i = 0; i < primera.Length; i++)
             {
                 diferencia |= primera[i] ^ segunda[i];
             }
