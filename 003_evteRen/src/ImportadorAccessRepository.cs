@@ -278,9 +278,7 @@ namespace evteRen
         /// </summary>
         private static string[] SepararLineaParaCorreccion(string linea)
         {
-            string texto = linea ?? string.Empty;
-            string[] columnas = texto.Split(new[] { ';' }, StringSplitOptions.None);
-            return columnas;
+            return (linea ?? string.Empty).Split(new[] { ';' }, StringSplitOptions.None);
         }
 
         /// <summary>

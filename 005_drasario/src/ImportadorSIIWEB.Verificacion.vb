@@ -127,8 +127,8 @@ errores:
     ''' <summary>
     ''' Returns a quoted SQL date literal. Input longer than 8 characters loses its apostrophes and
     ''' is cut to 10, month names become numbers, and dd-mm-yyyy or dd/mm/yyyy is reordered to
-    ''' yyyymmdd; other forms just lose their separators. Example "15/03/2018 00:00" becomes '20180315'. Shorter input is only
-    ''' escaped and quoted.
+    ''' yyyymmdd; other forms just lose their separators. Example "15/03/2018 00:00" becomes
+    ''' '20180315'. Shorter input is only escaped and quoted.
     ''' </summary>
     Private Function formato_fecha(ByVal fecha As String)
         If Len(fecha) > 8 Then

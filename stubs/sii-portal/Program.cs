@@ -166,12 +166,14 @@ namespace sii_portal
                     lock (_pedidos)
                     {
                         int consultas;
-                        if ((bool)data["solicitar"]) _pedidos[clave] = 0;
+                        bool solicitar = (bool)data["solicitar"];
+                        if (solicitar) _pedidos[clave] = 0;
                         if (!_pedidos.TryGetValue(clave, out consultas))
                             respuesta = new { estado = "SIN_SOLICITUD" };
-                        else if ((bool)data["solicitar"] || consultas == 0)
+                        else if (solicitar || consultas == 0)
                         {
-                            _pedidos[clave] = consultas + ((bool)data["solicitar"] ? 0 : 1);
+                            // The first poll after a request still finds the file in process.
+                            if (!solicitar) _pedidos[clave] = 1;
                             respuesta = new { estado = "EN_PROCESO" };
                         }
                         else
